@@ -269,6 +269,23 @@ Partial Public NotInheritable Class BackRigKeepRunningService
     End Sub
 
     ''' <summary>
+    ''' The other instance's top-level window. EnumWindows also lists hidden windows, so a window
+    ''' hidden to the tray is found too. IntPtr.Zero when the process has none.
+    ''' </summary>
+    Private Shared Function FindPrimaryWindowHandle(process As System.Diagnostics.Process) As IntPtr
+        If process.MainWindowHandle <> IntPtr.Zero Then Return process.MainWindowHandle
+        Dim found = IntPtr.Zero
+        EnumWindows(Function(hWnd, lParam)
+                        Dim ownerProcessId As Integer
+                        GetWindowThreadProcessId(hWnd, ownerProcessId)
+                        If ownerProcessId <> process.Id Then Return True
+                        found = hWnd
+                        Return False
+                    End Function, IntPtr.Zero)
+        Return found
+    End Function
+
+    ''' <summary>
     ''' An exact path match wins; otherwise the first other same-named process is returned as a
     ''' fallback. Every other Process is disposed, and the caller owns the result.
     ''' </summary>
@@ -327,11 +344,9 @@ Partial Public NotInheritable Class BackRigKeepRunningService
             .RedirectStandardOutput = True,
             .RedirectStandardError = True
         }
-        ' ArgumentList quotes each entry, so the /TR action with its embedded quotes arrives as
-        ' one argument.
-        For Each arg In arguments
-            startInfo.ArgumentList.Add(arg)
-        Next
+        ' Each entry is quoted (embedded quotes escaped), so the /TR action with its embedded
+        ' quotes arrives as one argument.
+        startInfo.Arguments = String.Join(" ", arguments.Select(Function(arg) """" & arg.Replace("""", "\""") & """"))
 
         Using process = System.Diagnostics.Process.Start(startInfo)
             If process Is Nothing Then Throw New InvalidOperationException($"could not start schtasks.exe for '{taskName}'.")

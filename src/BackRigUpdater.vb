@@ -250,7 +250,7 @@ Public NotInheritable Class BackRigUpdater
                 If Not response.IsSuccessStatusCode Then
                     Throw New InvalidOperationException($"server returned HTTP {CInt(response.StatusCode)}.")
                 End If
-                json = Await response.Content.ReadAsStringAsync(cancellationToken).ConfigureAwait(False)
+                json = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
 
                 Dim manifest = ParseManifestOrThrow(json)
                 ValidateManifestOrThrow(manifest)
@@ -312,7 +312,7 @@ Public NotInheritable Class BackRigUpdater
             If Not response.IsSuccessStatusCode Then
                 Throw New InvalidOperationException($"download failed with HTTP {CInt(response.StatusCode)}.")
             End If
-            Using sourceStream = Await response.Content.ReadAsStreamAsync(cancellationToken).ConfigureAwait(False)
+            Using sourceStream = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
                 ' The file is written under a .download name; finalPath only ever receives content
                 ' that passed the size and hash checks.
                 Using targetStream As New FileStream(tempPath, FileMode.Create, FileAccess.Write, FileShare.None)
@@ -338,7 +338,8 @@ Public NotInheritable Class BackRigUpdater
             Throw New InvalidOperationException("SHA256 verification failed.")
         End If
 
-        File.Move(tempPath, finalPath, True)
+        If File.Exists(finalPath) Then File.Delete(finalPath)
+        File.Move(tempPath, finalPath)
         Return New UpdateDownloadResult With {
             .DownloadedFilePath = finalPath,
             .Sha256 = actualSha,
@@ -538,8 +539,8 @@ Public NotInheritable Class BackRigUpdater
     Private Shared Async Function ComputeSha256Async(filePath As String, cancellationToken As CancellationToken) As Task(Of String)
         Using sha As SHA256 = SHA256.Create()
             Using stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Dim hash = Await sha.ComputeHashAsync(stream, cancellationToken).ConfigureAwait(False)
-                Return Convert.ToHexString(hash)
+                Dim hash = Await Task.Run(Function() sha.ComputeHash(stream), cancellationToken).ConfigureAwait(False)
+                Return BitConverter.ToString(hash).Replace("-", "")
             End Using
         End Using
     End Function

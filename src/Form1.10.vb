@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 Imports Google.Apis.Drive.v3
 Imports System.Threading
-Imports BackRig.DatabaseWork
 Imports System.Text
 Imports Microsoft.Win32
 Imports System.Net.Http
@@ -110,6 +109,19 @@ Partial Public Class Form1
         Public Property UsedBytes As Long = 0
     End Class
 
+    Private Class ProgramFtpUsageScanResult
+        Public Property Success As Boolean
+        Public Property HasData As Boolean
+        Public Property ProgramFolderFound As Boolean
+        Public Property TotalBytes As Long
+        Public Property LimitBytes As Long
+        Public Property UsedPercent As Double
+        Public Property UploadsPaused As Boolean
+        Public Property Warning As String = ""
+        Public Property ErrorMessage As String = ""
+        Public Property ScanDepthUsed As Integer
+    End Class
+
     ''' <summary>
     ''' Transport failures and timeouts come back inside the result, not as exceptions; callers read
     ''' ServerReachable first.
@@ -128,7 +140,7 @@ Partial Public Class Form1
                         result.ServerReachable = True
                         result.IsSuccessStatusCode = resp.IsSuccessStatusCode
                         result.StatusCode = CInt(resp.StatusCode)
-                        result.Body = Await resp.Content.ReadAsStringAsync(cts.Token)
+                        result.Body = Await resp.Content.ReadAsStringAsync()
                         ' A malformed Content-Type header must not discard the body already read;
                         ' ContentType is left blank instead.
                         Try

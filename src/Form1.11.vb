@@ -21,7 +21,7 @@ Partial Public Class Form1
         Dim oldBtnText As String = btnLogin.Text
 
         ' Pick up safe saved values ONLY on launch/auto-login.
-        If source = LoginSource.Auto Then
+        If source = LoginSource.Startup Then
             ' Saved values fill only empty fields, so anything already typed takes precedence.
             If String.IsNullOrWhiteSpace(username) AndAlso _uiState IsNot Nothing Then
                 username = _uiState.LastUser
@@ -164,7 +164,7 @@ Partial Public Class Form1
             ResetLicenseState()
             ApplyUnlicensedUi()
             ' Auto-login only writes to the log; a message box appears only for a button click.
-            If source = LoginSource.Auto Then
+            If source = LoginSource.Startup Then
                 AppendLog("Auto-login skipped/failed: " & ex.Message)
                 AppendLog("Ready.")
             Else
@@ -249,7 +249,7 @@ Partial Public Class Form1
         Try
             ' The query runs on the thread pool to keep the UI responsive. If it throws, Clear is
             ' never reached and the previous list stays visible.
-            Dim dbList = Await Task.Run(Function() BackrigCore.GetDatabaseNames(_settings.ConnString))
+            Dim dbList = Await Task.Run(Function() BackrigCore.ListDatabasesAsync(_settings))
             clbDatabases.Items.Clear()
             For Each db In dbList
                 ' Items are added unchecked, and the earlier selections are reapplied on the next
@@ -274,6 +274,20 @@ Partial Public Class Form1
         Dim summary = Await Task.Run(Function() RunFolderBackupPipelineInternal(sourceFolders, destLocal,
            destProgFtp, destUserFtp, destGoogle, retentionCount, isScheduled))
 
+        Return summary
+    End Function
+
+    ''' <summary>
+    ''' Runs RunFolderBackupPipeline with a new summary; a throw lands in summary.FatalException.
+    ''' </summary>
+    Private Function RunFolderBackupPipelineInternal(sourceFolders As List(Of String), destLocal As Boolean,
+       destProgFtp As Boolean, destUserFtp As Boolean, destGoogle As Boolean, retentionCount As Integer, isScheduled As Boolean) As FolderBackupExecutionSummary
+        Dim summary As New FolderBackupExecutionSummary()
+        Try
+            RunFolderBackupPipeline(sourceFolders, destLocal, destProgFtp, destUserFtp, destGoogle, retentionCount, isScheduled, summary)
+        Catch ex As Exception
+            summary.FatalException = ex
+        End Try
         Return summary
     End Function
 

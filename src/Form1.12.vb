@@ -290,4 +290,24 @@ Partial Public Class Form1
                               End Function)
     End Function
 
+    ''' <summary>
+    ''' Runs RunBackupPipeline and hands back its exception instead of throwing; Nothing on success.
+    ''' </summary>
+    Private Function RunBackupPipelineAsync(dbs As List(Of String),
+                                            destLocal As Boolean,
+                                            destProgFtp As Boolean,
+                                            destUserFtp As Boolean,
+                                            destGoogle As Boolean,
+                                            zipEnabled As Boolean,
+                                            deleteBakAfterZip As Boolean,
+                                            retentionCount As Integer,
+                                            isScheduled As Boolean) As Task(Of Exception)
+        Try
+            RunBackupPipeline(dbs, destLocal, destProgFtp, destUserFtp, destGoogle, zipEnabled, deleteBakAfterZip, retentionCount, isScheduled)
+            Return Task.FromResult(Of Exception)(Nothing)
+        Catch ex As Exception
+            Return Task.FromResult(ex)
+        End Try
+    End Function
+
 End Class

@@ -790,4 +790,33 @@ ORDER BY name;"
         Return ctx
     End Function
 
+    ''' <summary>
+    ''' Private FTP 1 usage of /backrig/(user id) against the plan's ProgramFtpMaxGB. Uploads count
+    ''' as paused once usage reaches the limit, when pauseUploadsAtLimit is set. Never throws: a
+    ''' failed scan comes back with Success False and the reason in ErrorMessage.
+    ''' </summary>
+    Private Shared Function ComputeProgramFtpUsageSafe(policy As ApiPolicy, settings As AppSettings, userId As Integer, pauseUploadsAtLimit As Boolean) As ProgramFtpUsageScanResult
+        Dim result As New ProgramFtpUsageScanResult()
+        Try
+            result.LimitBytes = policy.ProgramFtpMaxGB * 1024L * 1024L * 1024L
+            Dim userFolder = "/backrig/" & SanitizeFolderName(userId.ToString())
+            result.TotalBytes = BackrigCore.FtpGetFolderSizeBytes(
+                settings.ProgramFtpHost,
+                settings.ProgramFtpUser,
+                BackrigCore.UnprotectToString(settings.ProgramFtpPassProtected),
+                settings.ProgramFtpUseSsl,
+                userFolder)
+            result.ProgramFolderFound = True
+            result.HasData = True
+            result.Success = True
+            If result.LimitBytes > 0 Then result.UsedPercent = result.TotalBytes * 100.0 / result.LimitBytes
+            result.UploadsPaused = pauseUploadsAtLimit AndAlso result.LimitBytes > 0 AndAlso result.TotalBytes >= result.LimitBytes
+            If result.UploadsPaused Then result.Warning = "quota limit reached; uploads are paused until space is freed."
+        Catch ex As Exception
+            result.Success = False
+            result.ErrorMessage = "Unable to retrieve Private FTP 1 usage: " & ex.Message
+        End Try
+        Return result
+    End Function
+
 End Class

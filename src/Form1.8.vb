@@ -151,7 +151,7 @@ Partial Public Class Form1
             processedFolders += 1
 
             Dim applicationName = GetFolderBackupDisplayName(sourceFolder)
-            Dim safeApplicationName = BackRigFolderBackup.SanitizeFolderName(applicationName)
+            Dim safeApplicationName = SanitizeFolderName(applicationName)
             ' Local time to the second. ZIP names are unique only per sanitized name and second.
             Dim stamp = DateTime.Now.ToString("yyyyMMdd_HHmmss")
             Dim zipName = $"FolderBackup_{safeApplicationName}_{stamp}.zip"
@@ -703,7 +703,7 @@ Partial Public Class Form1
 
 
     ' Schedule Control
-    Private Function SanitizeFolderName(s As String) As String
+    Private Shared Function SanitizeFolderName(s As String) As String
 
         ' Blank input becomes "user". Invalid file-name characters become "_", "@" becomes "_at_"
         ' and "." becomes "_", so "1.5" gives "1_5".

@@ -3,7 +3,6 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.Data.SqlClient
 Imports Google.Apis.Drive.v3
 Imports DControl = Google.Apis.Drive.v3.Data.Drive
-Imports Google.Apis.Drive.v3.Data
 
 Partial Public Class FrmSettings
     Inherits Form

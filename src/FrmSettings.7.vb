@@ -43,8 +43,6 @@ Partial Public Class FrmSettings
         Public Property GoogleQuotaText As String = ""
     End Class
 
-    Public Property DashboardState As DashboardSettingsState
-
     ''' <summary>
     ''' Copies only the options the user can edit on this form. Account, plan and quota fields in
     ''' DashboardState are left unchanged. Creates the state object if there is none yet.
@@ -365,5 +363,14 @@ Partial Public Class FrmSettings
         Finally
             btnTestSql.Enabled = True
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens a connection with connStr; throws when the server cannot be reached or refuses the login.
+    ''' </summary>
+    Private Shared Sub SqlTestConnection(connStr As String)
+        Using conn As New Microsoft.Data.SqlClient.SqlConnection(connStr)
+            conn.Open()
+        End Using
     End Sub
 End Class

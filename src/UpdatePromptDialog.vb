@@ -97,7 +97,7 @@ Public Class UpdatePromptDialog
     Private Sub SecondaryButton_Click(sender As Object, e As EventArgs)
         ' Decision is read back from the button caption, so the "Exit" text here must stay
         ' identical to the caption set for mandatory updates.
-        Decision = If(_secondaryButton.Text = "Exit", UpdatePromptDecision.Exit, UpdatePromptDecision.Later)
+        Decision = If(_secondaryButton.Text = "Exit", UpdatePromptDecision.ExitApplication, UpdatePromptDecision.Later)
         DialogResult = DialogResult.Cancel
         Close()
     End Sub

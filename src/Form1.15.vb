@@ -17,7 +17,6 @@ Imports System.Text.Json.Serialization
 Imports System.Threading
 Imports Microsoft.Data.SqlClient
 
-Namespace Global.ElvoVia
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
@@ -29,10 +28,10 @@ Partial Public Class Form1
         Directory.CreateDirectory(_appDataDir)
 
         ' Сначала читаем настройки (потом диалог может меняться)
-        _settings = ElvoviaCore.LoadSettings()
-        Dim settingsLoadStatus As String = ElvoviaCore.ConsumeSettingsStatusMessage()
+        _settings = BackrigCore.LoadSettings()
+        Dim settingsLoadStatus As String = BackrigCore.ConsumeSettingsStatusMessage()
 
-        Call SyncKeepRunningConfiguration(silentFailure:=True)
+        Call SyncKeepRunningConfiguration(writeToLog:=False)
 
         ' ==== Backup folder: локальная директория ====
 
@@ -148,7 +147,7 @@ Partial Public Class Form1
             Return
         End If
 
-        If ElvoViaUpdater.IsUpdateLockPresent() Then
+        If BackRigUpdater.IsUpdateLockPresent() Then
             AppendLog("Update check skipped because an update is already in progress.")
             Return
         End If
@@ -169,7 +168,7 @@ Partial Public Class Form1
             Return
         End If
 
-        If ElvoViaUpdater.IsUpdateLockPresent() OrElse IsUpdateCheckInProgress() OrElse IsUpdateInstallInProgress() Then
+        If BackRigUpdater.IsUpdateLockPresent() OrElse IsUpdateCheckInProgress() OrElse IsUpdateInstallInProgress() Then
             AppendLog("Post-auto-backup update check delayed because another update action is in progress.")
             ' The check is re-queued instead of dropped, so a busy updater only delays the
             ' post-backup check.
@@ -195,7 +194,7 @@ Partial Public Class Form1
         ' TryEnterUpdateCheck comes last so it only runs when the other two tests pass. The early
         ' return does not call ExitUpdateCheck, so an entered flag must never be left behind on
         ' this path.
-        If ElvoViaUpdater.IsUpdateLockPresent() OrElse IsUpdateInstallInProgress() OrElse Not TryEnterUpdateCheck() Then
+        If BackRigUpdater.IsUpdateLockPresent() OrElse IsUpdateInstallInProgress() OrElse Not TryEnterUpdateCheck() Then
             Return
         End If
 
@@ -210,7 +209,7 @@ Partial Public Class Form1
 
             ReportUpdateProgress(owner, "Checking for updates...", True)
 
-            Dim checkResult As ElvoViaUpdater.UpdateCheckResult = Await ElvoViaUpdater.CheckForUpdatesAsync(
+            Dim checkResult As BackRigUpdater.UpdateCheckResult = Await BackRigUpdater.CheckForUpdatesAsync(
                 "https://updates.example/downloads/app/update.json",
                 GetCurrentAppVersion(),
                 CancellationToken.None)
@@ -291,13 +290,13 @@ Partial Public Class Form1
         End Try
     End Function
 
-    Private Async Function DownloadAndInstallUpdateAsync(owner As IWin32Window, checkResult As ElvoViaUpdater.UpdateCheckResult, isManual As Boolean) As Task
+    Private Async Function DownloadAndInstallUpdateAsync(owner As IWin32Window, checkResult As BackRigUpdater.UpdateCheckResult, isManual As Boolean) As Task
 
         If checkResult Is Nothing OrElse checkResult.Manifest Is Nothing Then
             Return
         End If
 
-        If ElvoViaUpdater.IsUpdateLockPresent() Then
+        If BackRigUpdater.IsUpdateLockPresent() Then
             Return
         End If
 
@@ -318,7 +317,7 @@ Partial Public Class Form1
 
             ReportUpdateProgress(owner, "Downloading update...", True)
 
-            Dim downloadResult As ElvoViaUpdater.UpdateDownloadResult = Await ElvoViaUpdater.DownloadVerifiedUpdateAsync(
+            Dim downloadResult As BackRigUpdater.UpdateDownloadResult = Await BackRigUpdater.DownloadVerifiedUpdateAsync(
                 checkResult.Manifest,
                 Sub(message As String)
                     ReportUpdateProgress(owner, message, True)
@@ -327,7 +326,7 @@ Partial Public Class Form1
 
             ReportUpdateProgress(owner, "Installing update...", True)
 
-            Dim startedProcess = ElvoViaUpdater.InstallVerifiedUpdate(
+            Dim startedProcess = BackRigUpdater.InstallVerifiedUpdate(
                 downloadResult.DownloadedFilePath,
                 Sub(message As String)
                     ReportUpdateProgress(owner, message, True)
@@ -347,7 +346,7 @@ Partial Public Class Form1
         Catch ex As Exception
             ' While the lock exists, every later check and install returns at once. Leaving it
             ' after a failure would block updates.
-            ElvoViaUpdater.RemoveUpdateLock()
+            BackRigUpdater.RemoveUpdateLock()
 
             ' Falls back to fixed text when the exception carries no message.
             Dim failureStatus As String = "Update failed: " & If(ex.Message, "safe failure.")
@@ -369,4 +368,3 @@ Partial Public Class Form1
         End Try
     End Function
 End Class
-End Namespace

@@ -14,8 +14,7 @@ Imports Google.Apis.Services
 Imports Google.Apis.Util.Store
 
 
-Namespace Global.ElvoVia
-Public Module ElvoviaCore
+Public Module BackrigCore
 
     Public Const GOOGLE_APP_NAME As String = "ElvoVia"
     ''' <summary>
@@ -30,7 +29,7 @@ Public Module ElvoviaCore
     "ElvoVia")
     Public ReadOnly AppDataDir As String = IO.Path.Combine(
     Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
-    "elvovia")
+    "backrig")
 
     Private ReadOnly SettingsPath As String = IO.Path.Combine(LocalAppDataDir, "elvovia.settings.json")
     Private ReadOnly DeviceIdPath As String = IO.Path.Combine(LocalAppDataDir, "device.id")
@@ -221,6 +220,22 @@ Public Module ElvoviaCore
         Using resp = CType(req.GetResponse(), FtpWebResponse)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Tests the saved Private FTP 1 settings with a test upload; throws on failure.
+    ''' </summary>
+    Public Sub ValidatePrivateFtpUploadTarget()
+        Dim s = LoadSettings()
+        FtpTestUpload(s.ProgramFtpHost, s.ProgramFtpUser, UnprotectToString(s.ProgramFtpPassProtected), s.ProgramFtpUseSsl)
+    End Sub
+
+    ''' <summary>
+    ''' Tests the saved Private FTP 2 settings with a test upload; throws on failure.
+    ''' </summary>
+    Public Sub ValidateUserFtpUploadTarget()
+        Dim s = LoadSettings()
+        FtpTestUpload(s.UserFtpHost, s.UserFtpUser, UnprotectToString(s.UserFtpPassProtected), s.UserFtpUseSsl)
+    End Sub
     ''' <summary>
     ''' device.id is rewritten with the settings' DeviceId on every save, so both files carry the
     ''' same value.
@@ -341,7 +356,7 @@ Public Module ElvoviaCore
     ''' file exists after this call.
     ''' </summary>
     Public Function LoadSettings() As AppSettings
-        IO.Directory.CreateDirectory(ElvoviaCore.LocalAppDataDir)
+        IO.Directory.CreateDirectory(BackrigCore.LocalAppDataDir)
         Dim byUser As AppSettings
         If IO.File.Exists(SettingsPath) Then
             byUser = NormalizeLoadedSettings(LoadSettingsFile(SettingsPath, "current per-user settings file", True))
@@ -444,7 +459,7 @@ Public Module ElvoviaCore
         ' Connect timeout is never below 5 seconds, even when TimeoutSec is smaller.
         b.ConnectTimeout = Math.Max(5, s.TimeoutSec)
         b.TrustServerCertificate = True
-        If s.SqlAuthMode = ElvoviaCore.SqlAuthMode.Windows Then
+        If s.SqlAuthMode = BackrigCore.SqlAuthMode.Windows Then
             b.IntegratedSecurity = True
         Else
             b.IntegratedSecurity = False
@@ -715,7 +730,7 @@ Public Module ElvoviaCore
     ''' A missing limit is reported as 0, and Drive omits the limit for unlimited storage. Free
     ''' space is then 0 rather than negative and must not be read as full.
     ''' </summary>
-    Private Function GoogleDriveGetQuotaBytes(ByVal service As DriveService) As (UsageBytes As Long, LimitBytes As Long, FreeBytes As Long)
+    Friend Function GoogleDriveGetQuotaBytes(ByVal service As DriveService) As (UsageBytes As Long, LimitBytes As Long, FreeBytes As Long)
         Dim req = service.About.Get()
         req.Fields = "storageQuota"
         Dim about = req.Execute()
@@ -1570,29 +1585,29 @@ Public Module ElvoviaCore
     ''' interactive browser sign-in.
     ''' </summary>
     Public Async Function EnsureGoogleCredentialAsync() As Task(Of UserCredential)
-        Dim settings = ElvoviaCore.LoadSettings()
+        Dim settings = BackrigCore.LoadSettings()
         Dim clientId = (If(settings.GoogleClientId, "")).Trim()
-        Dim clientSecret = ElvoviaCore.UnprotectToString(settings.GoogleClientSecretProtected)
+        Dim clientSecret = BackrigCore.UnprotectToString(settings.GoogleClientSecretProtected)
 
         If String.IsNullOrWhiteSpace(clientId) OrElse String.IsNullOrWhiteSpace(clientSecret) Then
             Await RefreshGoogleOAuthSettingsAsync().ConfigureAwait(False)
-            settings = ElvoviaCore.LoadSettings()
+            settings = BackrigCore.LoadSettings()
             clientId = (If(settings.GoogleClientId, "")).Trim()
-            clientSecret = ElvoviaCore.UnprotectToString(settings.GoogleClientSecretProtected)
+            clientSecret = BackrigCore.UnprotectToString(settings.GoogleClientSecretProtected)
         End If
 
         If String.IsNullOrWhiteSpace(clientId) OrElse String.IsNullOrWhiteSpace(clientSecret) Then
             Throw New Exception("Google OAuth configuration is unavailable. Sign in to ElvoVia again, then retry Google sign-in.")
         End If
 
-        Directory.CreateDirectory(ElvoviaCore.AppDataDir)
+        Directory.CreateDirectory(BackrigCore.AppDataDir)
         Dim secrets As New ClientSecrets()
         secrets.ClientId = clientId
         secrets.ClientSecret = clientSecret
         ' The DriveFile scope only exposes files this app created or opened. Listings and cleanup
         ' therefore never see backups placed in the folder by other means.
         Dim scopes As String() = New String() {DriveService.Scope.DriveFile}
-        Dim store = New FileDataStore(ElvoviaCore.GetTokenStorePath(), True)
+        Dim store = New FileDataStore(BackrigCore.GetTokenStorePath(), True)
         ' "elvovia_user" is the key under which the token lives in the store. IsGoogleTokenPresent
         ' only checks that some file exists under the store folder.
         Dim cred = Await GoogleWebAuthorizationBroker.AuthorizeAsync(secrets, scopes, "elvovia_user", CancellationToken.None, store, Nothing).ConfigureAwait(False)
@@ -1604,9 +1619,9 @@ Public Module ElvoviaCore
     ''' before any request is made.
     ''' </summary>
     Public Async Function RefreshGoogleOAuthSettingsAsync() As Task
-        Dim settings As AppSettings = ElvoviaCore.LoadSettings()
+        Dim settings As AppSettings = BackrigCore.LoadSettings()
         Dim username As String = (If(settings.LastLoginUser, "")).Trim()
-        Dim password As String = ElvoviaCore.UnprotectToString(settings.LastLoginPassProtected)
+        Dim password As String = BackrigCore.UnprotectToString(settings.LastLoginPassProtected)
 
         If String.IsNullOrWhiteSpace(username) OrElse String.IsNullOrWhiteSpace(password) Then
             Throw New Exception("Sign in to ElvoVia again, then retry Google sign-in.")
@@ -1615,14 +1630,14 @@ Public Module ElvoviaCore
         Dim request As New LoginRequest() With {
             .Username = username,
             .Password = password,
-            .HWID = If(String.IsNullOrWhiteSpace(settings.DeviceId), ElvoviaCore.GetOrCreateDeviceId(), settings.DeviceId)
+            .HWID = If(String.IsNullOrWhiteSpace(settings.DeviceId), BackrigCore.GetOrCreateDeviceId(), settings.DeviceId)
         }
 
         Dim resp As ApiCheckSubscriptionResponse
         Try
             Using http As New System.Net.Http.HttpClient()
                 http.Timeout = TimeSpan.FromSeconds(Math.Max(5, settings.TimeoutSec))
-                resp = Await ElvoviaCore.PostJsonAsync(Of ApiCheckSubscriptionResponse)(
+                resp = Await BackrigCore.PostJsonAsync(Of ApiCheckSubscriptionResponse)(
                     http,
                     "https://subscriptions.example/api/check-subscription",
                     request).ConfigureAwait(False)
@@ -1641,8 +1656,8 @@ Public Module ElvoviaCore
         ' The client secret is stored DPAPI-protected and the whole settings object is saved, so
         ' any other unsaved changes in this loaded copy are written too.
         settings.GoogleClientId = resp.GoogleClientId.Trim()
-        settings.GoogleClientSecretProtected = ElvoviaCore.ProtectString(resp.GoogleClientSecret)
-        ElvoviaCore.SaveSettings(settings)
+        settings.GoogleClientSecretProtected = BackrigCore.ProtectString(resp.GoogleClientSecret)
+        BackrigCore.SaveSettings(settings)
     End Function
 
 
@@ -1688,4 +1703,3 @@ Public Module ElvoviaCore
         If created IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(created.Id) Then Return created.Id Else Return ""
     End Function
 End Module
-End Namespace
