@@ -210,7 +210,7 @@ Partial Public Class Form1
             ReportUpdateProgress(owner, "Checking for updates...", True)
 
             Dim checkResult As BackRigUpdater.UpdateCheckResult = Await BackRigUpdater.CheckForUpdatesAsync(
-                "https://updates.example/downloads/app/update.json",
+                BackRigUpdater.DefaultManifestUrl,
                 GetCurrentAppVersion(),
                 CancellationToken.None)
 

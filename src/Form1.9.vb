@@ -26,14 +26,14 @@ Partial Public Class Form1
 
         Dim line = $"{Date.Now:yyyy-MM-dd HH:mm:ss} | {message}"
         ' A "txtLog" text box takes priority. The "lstLog" list is used only when no such text box
-        ' exists.
+        ' exists; while the dashboard is detached (signed out) the list is reached through its field.
         Dim txt = TryCast(BackrigCore.FindControlRecursive(Me, "txtLog"), TextBoxBase)
         If txt IsNot Nothing Then
             txt.AppendText(line & Environment.NewLine)
             Return
         End If
 
-        Dim list = TryCast(BackrigCore.FindControlRecursive(Me, "lstLog"), ListBox)
+        Dim list = TryCast(If(BackrigCore.FindControlRecursive(Me, "lstLog"), lstLog), ListBox)
         If list IsNot Nothing Then
             list.Items.Add(line)
             ' Scrolls so the newest entry is visible.
