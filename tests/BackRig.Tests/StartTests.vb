@@ -18,7 +18,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub WatchdogRelaunchesOnlyWhenNoStopFile()
+    Public Sub WatchdogRelaunchesOnlyWhenNothingBlocksIt()
         AppDriver.ResetAppData()
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "watchdog-" & Guid.NewGuid().ToString("N"))).FullName
         Dim marker = Path.Combine(folder, "started")
@@ -29,10 +29,25 @@ Public Class StartTests
 
         BackRigKeepRunningService.CreateStopFile()
         BackRigKeepRunningService.ExecuteWatchdogCheck(exe, Process.GetCurrentProcess().Id)
+        BackRigKeepRunningService.DeleteStopFile()
+        ' An update in progress blocks it too, and so does a running instance (the mutex Program.Main takes).
+        Directory.CreateDirectory(BackRigUpdater.LocalUpdateRoot)
+        File.WriteAllText(BackRigUpdater.UpdateLockPath, "updating")
+        Try
+            BackRigKeepRunningService.ExecuteWatchdogCheck(exe, Process.GetCurrentProcess().Id)
+        Finally
+            BackRigUpdater.RemoveUpdateLock()
+        End Try
+        Dim instance As Mutex = Nothing
+        Assert.True(BackRigKeepRunningService.TryAcquireMainInstanceMutex(instance))
+        Try
+            BackRigKeepRunningService.ExecuteWatchdogCheck(exe, Process.GetCurrentProcess().Id)
+        Finally
+            BackRigKeepRunningService.ReleaseMainInstanceMutex(instance)
+        End Try
         Thread.Sleep(1000)
         Assert.False(File.Exists(marker))
 
-        BackRigKeepRunningService.DeleteStopFile()
         BackRigKeepRunningService.ExecuteWatchdogCheck(exe, Process.GetCurrentProcess().Id)
         AppDriver.WaitUntil(Function() File.Exists(marker), 10000)
     End Sub
