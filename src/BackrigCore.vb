@@ -660,8 +660,28 @@ Public Module BackrigCore
             If size < 0 Then size = 0
             Return True
         Catch
-            Return False
         End Try
+        ' Mono's FtpWebRequest sends SIZE without TYPE I, and servers such as pyftpdlib refuse
+        ' SIZE in ASCII mode; then a file's own LIST line (Unix format) gives its size.
+        Try
+            Dim req As FtpWebRequest = CType(WebRequest.Create(NormalizeFtpUri(hostText, remotePath)), FtpWebRequest)
+            req.Method = WebRequestMethods.Ftp.ListDirectoryDetails
+            req.Credentials = New NetworkCredential(userText, passText)
+            req.UsePassive = True
+            req.EnableSsl = enableSsl
+            req.KeepAlive = False
+            req.Timeout = 20000
+            req.ReadWriteTimeout = 20000
+            Using resp = CType(req.GetResponse(), FtpWebResponse), sr As New StreamReader(resp.GetResponseStream(), Encoding.UTF8)
+                Dim lines = sr.ReadToEnd().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Dim fields = If(lines.Length = 1, lines(0).Split({" "c}, StringSplitOptions.RemoveEmptyEntries), New String() {})
+                If fields.Length >= 9 AndAlso fields(0).StartsWith("-") AndAlso lines(0).EndsWith(" " & remotePath.Substring(remotePath.LastIndexOf("/"c) + 1)) Then
+                    Return Long.TryParse(fields(4), size)
+                End If
+            End Using
+        Catch
+        End Try
+        Return False
     End Function
 
     ''' <summary>
