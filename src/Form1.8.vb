@@ -87,8 +87,8 @@ Partial Public Class Form1
 
         If destGoogle AndAlso _settings.GoogleEnabled AndAlso _policy.AllowGoogleDrive Then
             stepLog($"Starting Google Drive upload for: {IO.Path.GetFileName(finalPath)}")
-            ' artifactKey is the database name or the folder display name, passed along with the
-            ' keep-at-least setting for that key.
+            ' artifactKey is the database name or, for a folder, the ZIP's name prefix
+            ' FolderBackup_<name>, passed along with the keep-at-least setting for that key.
             GoogleDriveUploadWithSmartCleanup(
                     finalPath,
                     _settings.GoogleFolderId,
@@ -222,7 +222,7 @@ Partial Public Class Form1
                 ' and older local copies stay in place.
                 UploadArtifactToConfiguredDestinations(
                 zipPath,
-                applicationName,
+                $"FolderBackup_{safeApplicationName}",
                 destProgFtp,
                 destUserFtp,
                 destGoogle,
