@@ -162,9 +162,9 @@ Partial Public Class Form1
 
         If Not chkAutoBackup.Checked OrElse Not _policy.AllowAutoBackup Then Return
 
-        ' Skip paths below return before _lastAutoRunStamp is updated, so a skipped or blocked run
-        ' is tried again on each tick while the schedule is still due.
-        If Not IsScheduleDue(_settings.Schedule, _lastAutoRunStamp) Then Return
+        ' Skip paths below return before the schedule's LastStamp is updated, so a skipped or
+        ' blocked run is tried again on each tick while the schedule is still due.
+        If Not IsScheduleDue(_settings.Schedule, _settings.Schedule.LastStamp) Then Return
 
         Dim dbs = GetSelectedDatabaseNames()
         Dim folderSources = GetConfiguredFolderBackupSources()
@@ -207,9 +207,11 @@ Partial Public Class Form1
         Dim destUserFtp As Boolean = destinationPlan.EffectiveUserFtp
         Dim destGoogle As Boolean = destinationPlan.EffectiveGoogleDrive
 
-        ' The stamp is set after validation but before the backup runs. A run that then fails
-        ' still marks this schedule slot as done and is not retried within it.
-        _lastAutoRunStamp = CurrentScheduleStamp(_settings.Schedule)
+        ' The stamp is set after validation but before the backup runs, and saved with the
+        ' settings. A run that then fails still marks this schedule slot as done and is not
+        ' retried within it, not even after a restart.
+        _settings.Schedule.LastStamp = CurrentScheduleStamp(_settings.Schedule)
+        SaveSettings(_settings)
 
         AppendLog($"Auto backup starting. Databases: {dbs.Count}. Folder backups: {If(shouldRunFolderBackup, folderSources.Count, 0)}.")
 

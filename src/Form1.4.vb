@@ -303,7 +303,6 @@ Partial Public Class Form1
     Dim _autoTimer As New System.Windows.Forms.Timer
     Dim _autoUpdateTimer As New System.Windows.Forms.Timer
     Dim _postAutoBackupUpdateTimer As New System.Windows.Forms.Timer
-    Private _lastAutoRunStamp As String = ""
     Private _settings As AppSettings
     Private ReadOnly _appDataDir As String = IO.Path.Combine(
         Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
