@@ -116,6 +116,17 @@ Public NotInheritable Class AppDriver
              End Sub)
     End Sub
 
+    ''' <summary>Clicks Settings in the sidebar; the dialog is modal, so the click is posted.</summary>
+    Public Shared Function OpenSettings(form As Form1) As FrmSettings
+        OnUi(Sub() form.BeginInvoke(New Action(Sub() DirectCast(Control(form, "btnOpenSettings"), Button).PerformClick())))
+        Dim dialog As FrmSettings = Nothing
+        WaitUntil(Function()
+                      dialog = Application.OpenForms.OfType(Of FrmSettings)().FirstOrDefault()
+                      Return dialog IsNot Nothing AndAlso dialog.Visible
+                  End Function)
+        Return dialog
+    End Function
+
     Public Shared Sub WaitUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 30000)
         Dim sw = Stopwatch.StartNew()
         Do

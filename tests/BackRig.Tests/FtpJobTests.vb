@@ -112,12 +112,7 @@ Public Class FtpJobTests
         SaveFtpSettings(4403, ftp1Pass:="wrong-pass")
         Dim form = StartSignedIn(4403)
         Try
-            AppDriver.OnUi(Sub() form.BeginInvoke(Sub() DirectCast(AppDriver.Control(form, "btnOpenSettings"), Button).PerformClick()))
-            Dim settings As Form = Nothing
-            AppDriver.WaitUntil(Function()
-                                    settings = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) TypeOf f Is FrmSettings)
-                                    Return settings IsNot Nothing AndAlso settings.Visible
-                                End Function)
+            Dim settings = AppDriver.OpenSettings(form)
             Dim status = AppDriver.Control(settings, "lblSettingsStatus")
             ' The sidebar's fifth page, Destinations, holds the Test buttons.
             AppDriver.OnUi(Sub() DirectCast(AppDriver.GetField(settings, "settingsNavButtons"), List(Of Button))(4).PerformClick())

@@ -137,12 +137,7 @@ Public Class GoogleJobTests
         PrepareSettings("")
         Dim form = StartBehindTheLogin()
         Try
-            AppDriver.OnUi(Sub() form.BeginInvoke(New Action(Sub() AppDriver.Invoke(form, "btnOpenSettings_Click", form, EventArgs.Empty))))
-            Dim dialog As FrmSettings = Nothing
-            AppDriver.WaitUntil(Function()
-                                    dialog = Application.OpenForms.OfType(Of FrmSettings)().FirstOrDefault()
-                                    Return dialog IsNot Nothing AndAlso dialog.Visible
-                                End Function)
+            Dim dialog = AppDriver.OpenSettings(form)
             Dim googleStatus = AppDriver.Control(dialog, "lblGoogleStatus")
             Dim settingsStatus = AppDriver.Control(dialog, "lblSettingsStatus")
             Assert.Equal("Not signed in", AppDriver.OnUi(Function() googleStatus.Text))

@@ -7,12 +7,7 @@ Public Class KeepRunningTests
     Private Shared Sub SaveStartupSettings(form As Form1, enabled As Boolean)
         Dim applied = Function() AppDriver.LogText(form).Split(ChrW(10)).Count(Function(line) line.EndsWith("Settings updated."))
         Dim appliedBefore = applied()
-        AppDriver.OnUi(Sub() form.BeginInvoke(New Action(Sub() DirectCast(AppDriver.Control(form, "btnOpenSettings"), Button).PerformClick())))
-        Dim settings As FrmSettings = Nothing
-        AppDriver.WaitUntil(Function()
-                                settings = Application.OpenForms.OfType(Of FrmSettings)().FirstOrDefault(Function(f) f.Visible)
-                                Return settings IsNot Nothing
-                            End Function, 20000)
+        Dim settings = AppDriver.OpenSettings(form)
         AppDriver.OnUi(Sub()
                            DirectCast(AppDriver.GetField(settings, "chkUiKeepRunning"), CheckBox).Checked = enabled
                            DirectCast(AppDriver.GetField(settings, "chkUiStartWithWindows"), CheckBox).Checked = enabled

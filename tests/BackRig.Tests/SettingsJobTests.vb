@@ -22,17 +22,6 @@ Public Class SettingsJobTests
         AppDriver.CloseForm(form)
     End Sub
 
-    ''' <summary>Clicks Settings in the sidebar; the dialog is modal, so the click is posted.</summary>
-    Private Shared Function OpenSettings(form As Form1) As FrmSettings
-        AppDriver.OnUi(Sub() form.BeginInvoke(New Action(Sub() DirectCast(AppDriver.Control(form, "btnOpenSettings"), Button).PerformClick())))
-        Dim dialog As FrmSettings = Nothing
-        AppDriver.WaitUntil(Function()
-                                dialog = Application.OpenForms.OfType(Of FrmSettings)().FirstOrDefault()
-                                Return dialog IsNot Nothing AndAlso dialog.Visible
-                            End Function)
-        Return dialog
-    End Function
-
     ''' <summary>Clicks Save or Cancel and waits until Form1 has taken the dialog's result.</summary>
     Private Shared Sub CloseSettings(form As Form1, dialog As FrmSettings, buttonName As String)
         Dim updatesBefore = CountLines(form, "Settings updated.")
@@ -82,7 +71,7 @@ Public Class SettingsJobTests
 
     ''' <summary>Opens Settings, sets the given controls and clicks Save.</summary>
     Private Shared Sub SaveSettingsThroughDialog(form As Form1, values As Dictionary(Of String, Object))
-        Dim dialog = OpenSettings(form)
+        Dim dialog = AppDriver.OpenSettings(form)
         AppDriver.OnUi(Sub()
                            For Each pair In values
                                SetValue(DialogControl(dialog, pair.Key), pair.Value)
@@ -167,7 +156,7 @@ Public Class SettingsJobTests
             ' After a restart (settings file and mainui.json) the dialog shows what was saved.
             Close(form)
             form = StartAgainSignedIn(allowed)
-            Dim dialog = OpenSettings(form)
+            Dim dialog = AppDriver.OpenSettings(form)
             Assert.Equal(expected, shownIn(dialog))
 
             ' Cancel after edits keeps the saved values.
@@ -177,7 +166,7 @@ Public Class SettingsJobTests
                                SetValue(DialogControl(dialog, "cmbUiScheduleType"), "Monthly")
                            End Sub)
             CloseSettings(form, dialog, "btnCancel")
-            dialog = OpenSettings(form)
+            dialog = AppDriver.OpenSettings(form)
             Assert.Equal(expected, shownIn(dialog))
             CloseSettings(form, dialog, "btnCancel")
             Assert.True(AppDriver.OnUi(Function() DirectCast(AppDriver.Control(form, "chkZip"), CheckBox).Checked))
@@ -210,7 +199,7 @@ Public Class SettingsJobTests
         Dim sourceA = NewFolder("a")
         Dim sourceB = NewFolder("b")
         Try
-            Dim dialog = OpenSettings(form)
+            Dim dialog = AppDriver.OpenSettings(form)
             Dim folders = Function() AppDriver.OnUi(Function() CStr(GetValue(DialogControl(dialog, "lstFolderBackupFolders"))))
             AppDriver.OnUi(Sub()
                                SetValue(DialogControl(dialog, "chkFolderBackupEnabled"), True)
@@ -225,13 +214,13 @@ Public Class SettingsJobTests
             AppDriver.OnUi(Sub() DirectCast(AppDriver.GetField(dialog, "btnFolderBackupRemove"), Button).PerformClick())
             Assert.Equal(sourceB, folders())
             CloseSettings(form, dialog, "btnSave")
-            dialog = OpenSettings(form)
+            dialog = AppDriver.OpenSettings(form)
             Assert.Equal(sourceB, folders())
             CloseSettings(form, dialog, "btnCancel")
 
             ' A plan without Folder Backup keeps the section closed.
             AppDriver.SignInBehindTheLogin(form, Sub(policy) AppDriver.SetProperty(policy, "AllowFolderBackup", False))
-            dialog = OpenSettings(form)
+            dialog = AppDriver.OpenSettings(form)
             AppDriver.OnUi(Sub()
                                DirectCast(AppDriver.GetField(dialog, "settingsNavButtons"), List(Of Button))(2).PerformClick()
                                Assert.False(DialogControl(dialog, "chkFolderBackupEnabled").Enabled)

@@ -151,12 +151,7 @@ Public Class SqlJobTests
         Dim workDir = ResetWithSqlSettings()
         Dim form = StartSignedIn(maxDatabases:=1)
         Try
-            AppDriver.OnUi(Sub() form.BeginInvoke(New Action(Sub() DirectCast(AppDriver.Control(form, "btnOpenSettings"), Button).PerformClick())))
-            Dim settings As Form = Nothing
-            AppDriver.WaitUntil(Function()
-                                    settings = Application.OpenForms.OfType(Of FrmSettings)().FirstOrDefault()
-                                    Return settings IsNot Nothing AndAlso settings.Visible
-                                End Function)
+            Dim settings = AppDriver.OpenSettings(form)
             Dim status = AppDriver.Control(settings, "lblSettingsStatus")
             Dim testWith = Function(password As String) As String
                                AppDriver.OnUi(Sub()

@@ -164,9 +164,7 @@ Public Class WebJobTests
             ' The stand-in offers a build of this same version (tests/run), so there is nothing newer.
             ' The startup check is turned off so that it can't take the check's turn.
             AppDriver.OnUi(Sub() AppDriver.SetProperty(AppDriver.GetField(form, "_uiState"), "AutoCheckUpdatesOnStartup", False))
-            Click(form, AppDriver.Control(form, "btnOpenSettings"))
-            AppDriver.WaitUntil(Function() Application.OpenForms.OfType(Of FrmSettings)().Any())
-            Dim settings = AppDriver.OnUi(Function() Application.OpenForms.OfType(Of FrmSettings)().First())
+            Dim settings = AppDriver.OpenSettings(form)
             Click(settings, DirectCast(AppDriver.GetField(settings, "btnUiCheckUpdates"), Control))
             Assert.Equal("You are running the latest version.", AppDriver.TakeMessageBox())
             Assert.Contains("No update available.", AppDriver.LogText(form))
