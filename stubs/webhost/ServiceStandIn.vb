@@ -65,34 +65,34 @@ Public Module ServiceStandIn
         })
     End Function
 
-    Private Async Function CheckSubscription(context As HttpContext) As Task
+    ''' <summary>
+    ''' The body of a check-subscription or unlink-device call; Nothing, after answering with the
+    ''' refusal, when it is not a JSON object with a username and a password.
+    ''' </summary>
+    Private Async Function ReadLoginRequestAsync(context As HttpContext) As Task(Of JsonElement?)
         Dim request = Await ReadJsonObjectAsync(context)
         If Not request.HasValue Then
             Await Refusal(context, "Request must be a JSON object with username, password and HWID.")
-            Return
+            Return Nothing
         End If
-        Dim user = GetText(request.Value, "username")
-        If user = "" OrElse GetText(request.Value, "password") = "" Then
+        If GetText(request.Value, "username") = "" OrElse GetText(request.Value, "password") = "" Then
             Await Refusal(context, "Username and password are required.")
-            Return
+            Return Nothing
         End If
+        Return request
+    End Function
+
+    Private Async Function CheckSubscription(context As HttpContext) As Task
+        Dim request = Await ReadLoginRequestAsync(context)
+        If Not request.HasValue Then Return
         ' This licence server knows no account with a subscription.
-        Await Refusal(context, $"No active subscription for '{user}'. Login refused.")
+        Await Refusal(context, $"No active subscription for '{GetText(request.Value, "username")}'. Login refused.")
     End Function
 
     Private Async Function UnlinkDevice(context As HttpContext) As Task
-        Dim request = Await ReadJsonObjectAsync(context)
-        If Not request.HasValue Then
-            Await Refusal(context, "Request must be a JSON object with username, password and HWID.")
-            Return
-        End If
-        Dim user = GetText(request.Value, "username")
-        Dim hwid = GetText(request.Value, "HWID")
-        If user = "" OrElse GetText(request.Value, "password") = "" Then
-            Await Refusal(context, "Username and password are required.")
-            Return
-        End If
-        Await Refusal(context, $"Device '{hwid}' is not linked to '{user}'. Nothing to unlink.")
+        Dim request = Await ReadLoginRequestAsync(context)
+        If Not request.HasValue Then Return
+        Await Refusal(context, $"Device '{GetText(request.Value, "HWID")}' is not linked to '{GetText(request.Value, "username")}'. Nothing to unlink.")
     End Function
 
     Private Async Function BackupRuns(context As HttpContext) As Task
