@@ -88,7 +88,12 @@ Public NotInheritable Class AppDriver
         Return If(File.Exists(crashLog), File.ReadAllText(crashLog), "")
     End Function
 
-    Public Shared Sub CloseForm(form As Form)
+    ''' <summary>
+    ''' Closes the main window. The program's process ends with it; here the closed form's timer
+    ''' and its delayed startup update check would live on and write its settings into the next
+    ''' test's, so they are stopped, and a check already running is waited for.
+    ''' </summary>
+    Public Shared Sub CloseForm(form As Form1)
         If form Is Nothing Then Return
         OnUi(Sub()
                  For Each open In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList()
@@ -97,7 +102,10 @@ Public NotInheritable Class AppDriver
                  SetField(form, "_allowRealExitFromTray", True)
                  form.Close()
                  form.Dispose()
+                 DirectCast(GetField(form, "_autoTimer"), System.Windows.Forms.Timer).Stop()
+                 SetField(form, "_lastKnownCheckOnStartup", False)
              End Sub)
+        WaitUntil(Function() DirectCast(GetField(form, "_updateCheckGate"), SemaphoreSlim).CurrentCount > 0)
     End Sub
 
     ''' <summary>
