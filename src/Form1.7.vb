@@ -771,16 +771,8 @@ ORDER BY name;"
         ' 5,368,709,120 bytes.
         ctx.LimitBytes = _policy.ProgramFtpMaxGB * 1024L * 1024L * 1024L
 
-        ' The folder is named by user id, which is why BuildEffectiveDestinationPlan rejects an id
-        ' of 0 or less for this destination.
-        Dim userFolder = "/backrig/" & SanitizeFolderName(_currentUserId.ToString())
         ' This queries the FTP server every time a context is created.
-        ctx.UsedBytes = BackrigCore.FtpGetFolderSizeBytes(
-                _settings.ProgramFtpHost,
-                _settings.ProgramFtpUser,
-                BackrigCore.UnprotectToString(_settings.ProgramFtpPassProtected),
-                _settings.ProgramFtpUseSsl,
-                userFolder)
+        ctx.UsedBytes = GetProgramFtpUsedBytes(_settings, _currentUserId)
         ' Clamped so usage above the limit gives 0 rather than a negative remainder. With 6 GB
         ' used against a 5 GB limit, 0 remains.
         ctx.RemainingBytes = Math.Max(0L, ctx.LimitBytes - ctx.UsedBytes)
@@ -788,6 +780,19 @@ ORDER BY name;"
         UpdateProgFtpQuotaUi(ctx.UsedBytes, ctx.LimitBytes)
 
         Return ctx
+    End Function
+
+    ''' <summary>Bytes stored on Private FTP 1 under /backrig/(user id).</summary>
+    Private Shared Function GetProgramFtpUsedBytes(settings As AppSettings, userId As Integer) As Long
+        ' The folder is named by user id, which is why BuildEffectiveDestinationPlan rejects an id
+        ' of 0 or less for this destination.
+        Dim userFolder = "/backrig/" & SanitizeFolderName(userId.ToString())
+        Return BackrigCore.FtpGetFolderSizeBytes(
+                settings.ProgramFtpHost,
+                settings.ProgramFtpUser,
+                BackrigCore.UnprotectToString(settings.ProgramFtpPassProtected),
+                settings.ProgramFtpUseSsl,
+                userFolder)
     End Function
 
     ''' <summary>
@@ -799,13 +804,7 @@ ORDER BY name;"
         Dim result As New ProgramFtpUsageScanResult()
         Try
             result.LimitBytes = policy.ProgramFtpMaxGB * 1024L * 1024L * 1024L
-            Dim userFolder = "/backrig/" & SanitizeFolderName(userId.ToString())
-            result.TotalBytes = BackrigCore.FtpGetFolderSizeBytes(
-                settings.ProgramFtpHost,
-                settings.ProgramFtpUser,
-                BackrigCore.UnprotectToString(settings.ProgramFtpPassProtected),
-                settings.ProgramFtpUseSsl,
-                userFolder)
+            result.TotalBytes = GetProgramFtpUsedBytes(settings, userId)
             result.ProgramFolderFound = True
             result.HasData = True
             result.Success = True
