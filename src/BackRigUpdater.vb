@@ -392,7 +392,6 @@ Public NotInheritable Class BackRigUpdater
                 File.Copy(downloadedExePath, newExeFinal, False)
                 movedNewExe = True
             Catch ex As Exception
-                TryRollbackRename(oldExe, newExeFinal)
                 Throw New InvalidOperationException("could not place the new BackRig.exe.", ex)
             End Try
 
