@@ -1520,12 +1520,13 @@ Public Module BackrigCore
         If Directory.Exists(folder) Then Directory.Delete(folder, True)
     End Sub
     ''' <summary>
-    ''' Keeps the keepLastN newest dbName_*.zip files by creation time and deletes the rest. Files
-    ''' that fail to delete are skipped. keepLastN of 0 or less disables retention.
+    ''' Keeps the keepLastN newest dbName_yyyyMMdd_HHmmss.zip files by creation time and deletes the
+    ''' rest, so files of db "Sales_Archive" are not counted for "Sales". Files that fail to delete
+    ''' are skipped. keepLastN of 0 or less disables retention.
     ''' </summary>
     Public Sub ApplyRetention(ByVal folder As String, ByVal dbName As String, ByVal keepLastN As Integer)
         If keepLastN <= 0 OrElse Not Directory.Exists(folder) Then Return
-        Dim files = Directory.GetFiles(folder, dbName & "_*.zip").Select(Function(f) New FileInfo(f)).ToList()
+        Dim files = Directory.GetFiles(folder, dbName & "_*.zip").Where(Function(f) IsGoogleDriveBackupForDatabase(Path.GetFileName(f), dbName)).Select(Function(f) New FileInfo(f)).ToList()
         files.Sort(Function(a, b) b.CreationTimeUtc.CompareTo(a.CreationTimeUtc))
         For i = keepLastN To files.Count - 1
             Try

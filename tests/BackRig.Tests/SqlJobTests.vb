@@ -113,6 +113,10 @@ Public Class SqlJobTests
         File.WriteAllText(newer, "old")
         File.SetLastWriteTime(older, New Date(2020, 1, 1))
         File.SetLastWriteTime(newer, New Date(2020, 1, 2))
+        ' A backup of another database whose name is this one's plus "_x" is not this one's to count.
+        Dim otherDatabase = Path.Combine(workDir, db & "_x_20191231_000000.zip")
+        File.WriteAllText(otherDatabase, "other")
+        File.SetLastWriteTime(otherDatabase, New Date(2019, 12, 31))
         Dim form = StartSignedIn(maxDatabases:=1)
         Try
             AppDriver.InvokeAsync(form, "RefreshDbsAsync")
@@ -127,7 +131,8 @@ Public Class SqlJobTests
             AppDriver.WaitUntil(Function() AppDriver.LogText(form).Contains("Backup DONE.") OrElse AppDriver.LogText(form).Contains("Backup FAILED"), 60000)
             Assert.Contains("Backup DONE.", AppDriver.LogText(form))
 
-            Dim zips = Directory.GetFiles(workDir, db & "_*.zip").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToList()
+            Assert.True(File.Exists(otherDatabase))
+            Dim zips = Directory.GetFiles(workDir, db & "_2*.zip").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToList()
             Assert.Equal(2, zips.Count)
             Assert.Equal(Path.GetFileName(newer), zips(0))
             Assert.Empty(Directory.GetFiles(workDir, "*.bak"))
