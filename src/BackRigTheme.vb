@@ -26,16 +26,19 @@ Friend NotInheritable Class BackRigTheme
     End Sub
 
     ''' <summary>
-    ''' If building the Segoe UI Variable family throws, the font falls back to plain Segoe UI with
-    ''' the same size and style, so callers always get a Font.
+    ''' If the Segoe UI Variable family is not installed (the constructor then substitutes a generic
+    ''' font without throwing) or building it throws, the font falls back to plain Segoe UI with the
+    ''' same size and style, so callers always get a Font.
     ''' </summary>
     Friend Shared Function Font(size As Single, Optional style As FontStyle = FontStyle.Regular, Optional display As Boolean = False) As Font
         Dim family = If(display, "Segoe UI Variable Display", "Segoe UI Variable Text")
         Try
-            Return New Font(family, size, style, GraphicsUnit.Point)
+            Dim created = New Font(family, size, style, GraphicsUnit.Point)
+            If created.Name = family Then Return created
+            created.Dispose()
         Catch
-            Return New Font("Segoe UI", size, style, GraphicsUnit.Point)
         End Try
+        Return New Font("Segoe UI", size, style, GraphicsUnit.Point)
     End Function
 
     Friend Shared Sub ApplyForm(form As Form)

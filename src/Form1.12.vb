@@ -254,7 +254,7 @@ Partial Public Class Form1
             ex = UnwrapInvocationException(ex)
             AppendLog($"Auto backup FAILED: {ex.Message}")
             SetLastBackupResult("Auto backup failed.")
-            If chkDestGoogleDrive.Checked AndAlso _policy.AllowGoogleDrive Then
+            If destGoogle Then
                 AppendLog($"Google Drive upload failed and was caught by Form1: {ex.Message}")
             End If
             LogExceptionToCrashLog(ex, "Auto backup failed")

@@ -644,11 +644,15 @@ Partial Public Class Form1
     End Sub
 
 
+    ' One pair of fonts serves every refresh, so no new font is left undisposed per call.
+    Private Shared ReadOnly YesNoBoldFont As New Drawing.Font("Segoe UI", 10, FontStyle.Bold)
+    Private Shared ReadOnly YesNoRegularFont As New Drawing.Font("Segoe UI", 10, FontStyle.Regular)
+
     Private Sub ColorYesNoLabel(lbl As Label)
         Dim text = lbl.Text.Trim().ToLower()
 
         ' Default style
-        lbl.Font = New Drawing.Font("Segoe UI", 10, FontStyle.Bold)
+        lbl.Font = YesNoBoldFont
 
         ' Only "yes" or "no", after trimming and ignoring case, stay bold and coloured; any other
         ' text is drawn regular and neutral.
@@ -658,7 +662,7 @@ Partial Public Class Form1
             lbl.ForeColor = Color.FromArgb(220, 38, 38)   ' red
         Else
             lbl.ForeColor = Color.FromArgb(25, 25, 25)    ' dark neutral
-            lbl.Font = New Drawing.Font("Segoe UI", 10, FontStyle.Regular)
+            lbl.Font = YesNoRegularFont
         End If
     End Sub
 

@@ -195,6 +195,11 @@ Partial Public Class Form1
                     UpdateGoogleQuotaUi(q.UsedBytes, q.LimitBytes)
                 Catch
                     If token <> _googleQuotaRefreshToken Then Return
+                    TryBeginInvoke(New Action(Sub()
+                                                  lblGDriveQuota.Text = "Google Drive quota: temporarily unavailable"
+                                                  pbGDriveQuota.Value = 0
+                                                  RefreshPlanQuotaSummary()
+                                              End Sub))
                 End Try
             End Sub)
     End Sub

@@ -633,7 +633,7 @@ Partial Public Class Form1
 
         If destUserFtp AndAlso _settings.UserFtpEnabled AndAlso _policy.AllowUserFtp Then parts.Add("UserFtp")
 
-        If destGoogle AndAlso _settings.GoogleEnabled Then parts.Add("GoogleDrive")
+        If destGoogle AndAlso _settings.GoogleEnabled AndAlso _policy.AllowGoogleDrive Then parts.Add("GoogleDrive")
 
         Return String.Join(",", parts)
     End Function
@@ -651,7 +651,7 @@ Partial Public Class Form1
         If destUserFtp AndAlso _settings.UserFtpEnabled AndAlso _policy.AllowUserFtp Then parts.Add("/backrig")
 
         ' A blank Google folder id is reported as "root".
-        If destGoogle AndAlso _settings.GoogleEnabled Then parts.Add(If(String.IsNullOrWhiteSpace(_settings.GoogleFolderId), "root", _settings.GoogleFolderId.Trim()))
+        If destGoogle AndAlso _settings.GoogleEnabled AndAlso _policy.AllowGoogleDrive Then parts.Add(If(String.IsNullOrWhiteSpace(_settings.GoogleFolderId), "root", _settings.GoogleFolderId.Trim()))
 
         Return String.Join(",", parts)
     End Function

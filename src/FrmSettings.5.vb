@@ -378,6 +378,7 @@ Partial Public Class FrmSettings
         card.Padding = New Padding(22)
         card.Margin = New Padding(0, 0, 0, 14)
         BackRigTheme.PrepareCard(card, 16)
+        RemoveHandler card.Paint, AddressOf PaintCardBorder
         AddHandler card.Paint, AddressOf PaintCardBorder
     End Sub
 
@@ -483,6 +484,9 @@ Partial Public Class FrmSettings
         End Using
     End Sub
 
+    ' One font serves every value label and rebuild, so no replaced font is left undisposed.
+    Private Shared ReadOnly ReadOnlyValueFont As New Font("Segoe UI Semibold", 10.0F, FontStyle.Bold)
+
     ''' <summary>
     ''' Captions and values are paired by index. The values array needs at least as many labels as
     ''' captions or the loop throws, and any extra values are ignored. The value labels passed in
@@ -529,7 +533,7 @@ Partial Public Class FrmSettings
             rowValue.AutoSize = True
             rowValue.MaximumSize = New Size(520, 0)
             rowValue.ForeColor = Color.FromArgb(15, 23, 42)
-            rowValue.Font = New Font("Segoe UI Semibold", 10.0F, FontStyle.Bold)
+            rowValue.Font = ReadOnlyValueFont
             rowValue.Margin = New Padding(0, 0, 0, 10)
             grid.Controls.Add(rowCaption, 0, i)
             grid.Controls.Add(rowValue, 1, i)
