@@ -138,7 +138,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Async Function ReportBackupRunAsync(req As BackupRunApiRequest) As Task
         Try
-            Using cts As New CancellationTokenSource(TimeSpan.FromSeconds(10))
+            Using cts As New CancellationTokenSource(TimeSpan.FromSeconds(API_TIMEOUT_SEC))
                 Dim json = JsonSerializer.Serialize(req)
                 Using content As New StringContent(json, System.Text.Encoding.UTF8, "application/json")
                     Using resp = Await _http.PostAsync(BACKUP_RUNS_API_URL, content, cts.Token).ConfigureAwait(False)

@@ -172,13 +172,13 @@ Partial Public Class Form1
             AppendLog("Post-auto-backup update check delayed because another update action is in progress.")
             ' The check is re-queued instead of dropped, so a busy updater only delays the
             ' post-backup check.
-            ScheduleUpdateCheckAfterAutoBackup(10, True)
+            ScheduleUpdateCheckAfterAutoBackup(DeferredUpdateRetryMinutes, True)
             Return
         End If
 
         If IsBackupCurrentlyRunning() Then
             AppendLog("Update postponed because backup is running.")
-            ScheduleUpdateCheckAfterAutoBackup(10, True)
+            ScheduleUpdateCheckAfterAutoBackup(DeferredUpdateRetryMinutes, True)
             Return
         End If
 

@@ -403,7 +403,7 @@ Partial Public Class Form1
         ' Only the post-auto-backup trigger is retried, 10 minutes later. Other automatic triggers
         ' only record the postponement.
         If String.Equals(triggerSource, "Post-auto-backup", StringComparison.OrdinalIgnoreCase) Then
-            ScheduleUpdateCheckAfterAutoBackup(10, True)
+            ScheduleUpdateCheckAfterAutoBackup(DeferredUpdateRetryMinutes, True)
         End If
     End Sub
 
