@@ -211,8 +211,7 @@ Partial Public NotInheritable Class BackRigKeepRunningService
 
     Public Shared Sub CreateStopFile()
         Directory.CreateDirectory(BackrigCore.AppDataDir)
-        Dim content = String.Format("Disabled at {0:O}", DateTime.UtcNow)
-        File.WriteAllText(StopFilePath, content)
+        File.WriteAllText(StopFilePath, String.Format("Disabled at {0:O}", DateTime.UtcNow))
     End Sub
 
     Public Shared Sub DeleteStopFile()

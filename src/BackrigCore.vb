@@ -1719,8 +1719,7 @@ Public Module BackrigCore
         End If
         Dim createReq = service.Files.Create(meta)
         createReq.Fields = "id"
-        Dim createdDrive As Google.Apis.Drive.v3.Data.File = Await createReq.ExecuteAsync().ConfigureAwait(False)
-        Dim created As Google.Apis.Drive.v3.Data.File = createdDrive
+        Dim created As Google.Apis.Drive.v3.Data.File = Await createReq.ExecuteAsync().ConfigureAwait(False)
         If created IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(created.Id) Then Return created.Id Else Return ""
     End Function
 End Module

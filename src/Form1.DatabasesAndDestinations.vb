@@ -389,9 +389,7 @@ Partial Public Class Form1
             Throw New Exception("SQL Server is not set. Open Settings.")
         End If
 
-        Dim connStr = BackrigCore.BuildSqlMasterConnStr(_settings)
-
-        Using cn As New SqlConnection(connStr)
+        Using cn As New SqlConnection(BackrigCore.BuildSqlMasterConnStr(_settings))
             cn.Open()
 
             ' Only ONLINE databases are listed, and tempdb is always left out. Sorting by name

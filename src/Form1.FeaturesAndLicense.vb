@@ -37,12 +37,12 @@ Partial Public Class Form1
         If lvFeatures Is Nothing Then Return
 
         ' Ensure an actual Win32 handle exists
-        If Not CType(lvFeatures, Control).IsHandleCreated Then
-            CType(lvFeatures, Control).CreateControl()
+        If Not lvFeatures.IsHandleCreated Then
+            lvFeatures.CreateControl()
         End If
 
         ' Fallback values if we cannot get an item rectangle
-        Dim rowH As Integer = CType(lvFeatures, Control).Font.Height + 8
+        Dim rowH As Integer = lvFeatures.Font.Height + 8
 
         Try
             ' Measure the actual row height
@@ -55,10 +55,10 @@ Partial Public Class Form1
         Dim topPad As Integer = 6
         ' Example: 9 rows of 17 px give 153 + 6 + 42 = 201 px.
         Dim desired As Integer = (rows * rowH) + topPad + 42
-        CType(lvFeatures, Control).Height = desired
+        lvFeatures.Height = desired
 
         ' Make the list extremely narrow
-        CType(lvFeatures, Control).Width = 1
+        lvFeatures.Width = 1
 
     End Sub
     Private Sub SetFeatureLabel(lbl As Label, value As String)

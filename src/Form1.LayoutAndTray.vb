@@ -474,8 +474,7 @@ Partial Public Class Form1
         Try
             ' The stop-and-disable item appears only while keep-running is enabled. If that check
             ' throws, the item is shown so the option stays reachable.
-            Dim keepRunningEnabled = _settings IsNot Nothing AndAlso _settings.KeepRunningEnabled
-            _trayStopAndDisableMenuItem.Visible = keepRunningEnabled
+            _trayStopAndDisableMenuItem.Visible = _settings IsNot Nothing AndAlso _settings.KeepRunningEnabled
         Catch
             _trayStopAndDisableMenuItem.Visible = True
         End Try

@@ -271,10 +271,8 @@ Partial Public Class Form1
        destProgFtp As Boolean, destUserFtp As Boolean, destGoogle As Boolean, retentionCount As Integer, isScheduled As Boolean) As Task(Of FolderBackupExecutionSummary)
 
         ' The pipeline runs off the UI thread, and its summary is passed back unchanged.
-        Dim summary = Await Task.Run(Function() RunFolderBackupPipelineInternal(sourceFolders, destLocal,
+        Return Await Task.Run(Function() RunFolderBackupPipelineInternal(sourceFolders, destLocal,
            destProgFtp, destUserFtp, destGoogle, retentionCount, isScheduled))
-
-        Return summary
     End Function
 
     ''' <summary>
