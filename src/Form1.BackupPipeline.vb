@@ -39,7 +39,7 @@ Partial Public Class Form1
             ' exceeded quota throws before the other FTP and Google Drive uploads for this
             ' artifact are tried.
             If quotaContext IsNot Nothing AndAlso quotaContext.Enabled Then
-                Dim fileBytes = CLng(New IO.FileInfo(finalPath).Length)
+                Dim fileBytes = New IO.FileInfo(finalPath).Length
 
                 If fileBytes > quotaContext.RemainingBytes Then Throw New Exception($"Private FTP 1 quota exceeded. Remaining bytes: {quotaContext.RemainingBytes}, file bytes: {fileBytes}")
             End If
@@ -278,7 +278,7 @@ Partial Public Class Form1
                 summary.FailedCount += 1
                 summary.FailureMessages.Add($"{applicationName}: {ex.Message}")
 
-                Dim finalZipInfo As Long = 0
+                Dim finalFileSize As Long = 0
                 Dim finalFileName = ""
 
                 ' The file details are best effort. If the ZIP was never written, the failure is
@@ -287,7 +287,7 @@ Partial Public Class Form1
                     If IO.File.Exists(zipPath) Then
                         Dim zipInfo = New IO.FileInfo(zipPath)
                         finalFileName = zipInfo.Name
-                        finalZipInfo = zipInfo.Length
+                        finalFileSize = zipInfo.Length
                     End If
                 Catch
                 End Try
@@ -304,7 +304,7 @@ Partial Public Class Form1
                 .DestinationType = destType,
                 .DestinationPath = destPath,
                 .FileName = finalFileName,
-                .FileSizeBytes = finalZipInfo,
+                .FileSizeBytes = finalFileSize,
                 .DurationMs = sw.ElapsedMilliseconds,
                 .ErrorMessage = ex.Message,
                 .AppVersion = GetCurrentAppVersion()

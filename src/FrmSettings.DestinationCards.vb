@@ -2,7 +2,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Runtime.InteropServices
 Imports Microsoft.Data.SqlClient
 Imports Google.Apis.Drive.v3
-Imports DControl = Google.Apis.Drive.v3.Data.Drive
 
 Partial Public Class FrmSettings
     Inherits Form

@@ -310,7 +310,7 @@ Partial Public Class FrmSettings
     End Function
 
     ' =========================
-    ' FORM LOAD (LOCKED FIXED)
+    ' FORM LOAD
     ' =========================
     Private Sub FrmSettings_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try

@@ -47,7 +47,7 @@ Public Class UpdatePromptDialog
             .Text = $"Current version: {currentVersion}{Environment.NewLine}Latest version: {latestVersion}"
         }
 
-        Dim notesLabel As New TextBox() With {
+        Dim notesTextBox As New TextBox() With {
             .Dock = DockStyle.Fill,
             .Multiline = True,
             .ReadOnly = True,
@@ -82,7 +82,7 @@ Public Class UpdatePromptDialog
 
         layout.Controls.Add(headlineLabel, 0, 0)
         layout.Controls.Add(versionLabel, 0, 1)
-        layout.Controls.Add(notesLabel, 0, 2)
+        layout.Controls.Add(notesTextBox, 0, 2)
         layout.Controls.Add(buttonPanel, 0, 3)
 
         Controls.Add(layout)

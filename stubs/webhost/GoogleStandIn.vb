@@ -561,7 +561,7 @@ Public Module GoogleStandIn
                 context.Response.StatusCode = 200
 
             Case "multipart"
-                Dim boundary = HeaderUtilitiesBoundary(context.Request.ContentType)
+                Dim boundary = MultipartBoundary(context.Request.ContentType)
                 If boundary = "" Then Throw New DriveError(400, "badContent", "Multipart upload needs a multipart/related body with a boundary.")
                 Dim reader As New MultipartReader(boundary, BodyStream(context))
                 ' Sections are read in turn: the metadata body must be read before the next section.
@@ -1087,7 +1087,7 @@ Public Module GoogleStandIn
         End Using
     End Function
 
-    Private Function HeaderUtilitiesBoundary(contentType As String) As String
+    Private Function MultipartBoundary(contentType As String) As String
         Dim parsed As Microsoft.Net.Http.Headers.MediaTypeHeaderValue = Nothing
         If contentType Is Nothing OrElse Not Microsoft.Net.Http.Headers.MediaTypeHeaderValue.TryParse(contentType, parsed) OrElse
            Not parsed.MediaType.Equals("multipart/related", StringComparison.OrdinalIgnoreCase) Then Return ""
